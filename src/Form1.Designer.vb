@@ -59,6 +59,7 @@ Partial Class Form1
         Me.Controls.Add(Me.Button1)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "Form1"
+        Me.ShowInTaskbar = False
         Me.Text = "AFB Automatic Starter"
         Me.ResumeLayout(False)
         Me.PerformLayout()

@@ -3,7 +3,7 @@ Imports System.Management
 
 Public Class Form1
 
-    Dim foldername As String
+    Dim foldername As String = My.Application.Info.DirectoryPath
     Shared WM_QUERYENDSESSION As Integer = &H11
     Shared systemShutdown As Boolean = False
     Protected Overrides Sub WndProc(ByRef m As Message)
