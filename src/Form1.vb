@@ -21,7 +21,7 @@ Public Class Form1
     Private Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal hProcess As Integer, ByVal dwMinimumWorkingSetSize As Integer, ByVal dwMaximumWorkingSetSize As Integer) As Integer
 
     Private Sub form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        e.Cancel = True
+        If e.CloseReason <> CloseReason.WindowsShutDown Then e.Cancel = True
         Me.Dispose()
     End Sub
 
@@ -29,7 +29,7 @@ Public Class Form1
         If systemShutdown = True Then
             systemShutdown = False
             Me.NotifyIcon1.Visible = False
-            e.Cancel = True
+            e.Cancel = False
 
             tf = False
             Dim p As Process
@@ -378,7 +378,7 @@ Public Class Form1
                 For Each oPhysMo In oPhysDisk.GetInstances()
                     If oPhysMo("DeviceID").ToString() = oMo2("DeviceID").ToString() Then
                         Dim pnpdeviceid As Object = oPhysMo("PnPDeviceID").ToString()
-                        If Not pnpdeviceid.StartsWith("USBSTOR") Then
+                        If pnpdeviceid.StartsWith("USBSTOR") Then
                             Return True
                         End If
                     End If
@@ -398,8 +398,8 @@ Public Class Form1
                 Try
                     For Each oPartitionItem As Object In oPhysicalDiskItem.getrelated("Win32_DiskPartition")
                         For Each oLogicalDiskItem As Object In oPartitionItem.getrelated("Win32_LogicalDisk")
-                            If oPhysicalDiskItem("caption").toupper.indexof("USB ") <> -1 Then
-                                Return True
+                            If oLogicalDiskItem("DeviceID") = drvname.TrimEnd("\"c).ToUpper And oPhysicalDiskItem("caption").toupper.indexof("USB ") <> -1 Then
+                                Return oLogicalDiskItem("DeviceID")
                             End If
                         Next oLogicalDiskItem
                     Next oPartitionItem

@@ -37,16 +37,17 @@ Public Class DriveLookupTests
     End Sub
 
     <Fact>
-    Public Sub JudgeUsbDrive_IsTrueForTheFixedDiskAndFalseForTheUsbDisk()
+    Public Sub JudgeUsbDrive_IsTrueForTheUsbDiskAndFalseForTheFixedDisk()
         Dim form As Form1 = Machine(Drives)
-        Assert.True(form.judgeUsbDrive("C:\"))
-        Assert.False(form.judgeUsbDrive("E:"))
+        Assert.True(form.judgeUsbDrive("E:\"))
+        Assert.False(form.judgeUsbDrive("C:"))
     End Sub
 
     <Fact>
-    Public Sub GetUsbDrive_AnswersTrueOnlyWhenAUsbDiskHasAVolume()
-        Assert.Equal("True", Machine(Drives).getUsbDrive("E"))
-        Assert.Equal("", Machine(Drives.Where(Function(line) Not line.EndsWith("'E:'"))).getUsbDrive("E"))
+    Public Sub GetUsbDrive_GivesTheDriveOnlyWhenItIsOnAUsbDisk()
+        Dim form As Form1 = Machine(Drives)
+        Assert.Equal("E:", form.getUsbDrive("e:\"))
+        Assert.Equal("", form.getUsbDrive("C:"))
     End Sub
 
     <Fact>

@@ -35,14 +35,33 @@ Public Class FormTests
         Assert.Empty(StartFromDrive("AFBPortable"))
     End Sub
 
+    ' Form1 with the answer that Windows' Form gives WM_QUERYENDSESSION and Mono's lacks: the closing events for the
+    ' end of the session, one event args for both, then 1 to let the session end or 0 to refuse.
+    Private Class SessionForm
+        Inherits Form1
+        Protected Overrides Sub WndProc(ByRef m As Message)
+            MyBase.WndProc(m)
+            If m.Msg <> &H11 Then Return
+            Dim e As New FormClosingEventArgs(CloseReason.WindowsShutDown, False)
+            OnClosing(e)
+            OnFormClosing(e)
+            m.Result = New IntPtr(If(e.Cancel, 0, 1))
+        End Sub
+    End Class
+
     <Theory, InlineData(True), InlineData(False)>
-    Public Sub Close_StopsTheStartersOnlyAtTheEndOfTheSession(ByVal endOfSession As Boolean)
+    Public Sub Close_StopsTheStartersOnlyAtTheEndOfTheSessionAndLetsItEnd(ByVal endOfSession As Boolean)
         Dim folder As String = NewFolder()
         Dim starters As Process() = RunStarters(folder, "AFBSoft_start", "NetAutoBackup_start_winXP", "AFBSoft_start_winXP")
         Try
-            Dim form As New Form1()
-            If endOfSession Then form.WindowTarget.OnMessage(Message.Create(form.Handle, &H11, IntPtr.Zero, IntPtr.Zero))
-            form.Close()
+            Dim form As New SessionForm()
+            If endOfSession Then
+                Dim query As Message = Message.Create(form.Handle, &H11, IntPtr.Zero, IntPtr.Zero)
+                form.WindowTarget.OnMessage(query)
+                Assert.Equal(1, query.Result.ToInt32())
+            Else
+                form.Close()
+            End If
 
             Assert.True(form.IsDisposed)
             Threading.Thread.Sleep(1000)
