@@ -32,13 +32,11 @@ Public Class Form1
             e.Cancel = False
 
             tf = False
-            Dim p As Process
             Try
                 Dim process1 As Process() = Process.GetProcessesByName("AFBSoft_start")
                 Dim process2 As Process
                 For Each process2 In process1
-                    p = process2
-                    p.Kill()
+                    process2.Kill()
                 Next process2
             Catch ex As Exception
             End Try
@@ -46,8 +44,7 @@ Public Class Form1
                 Dim process11 As Process() = Process.GetProcessesByName("NetAutoBackup_start_winXP")
                 Dim process2 As Process
                 For Each process2 In process11
-                    p = process2
-                    p.Kill()
+                    process2.Kill()
                 Next process2
             Catch ex As Exception
             End Try
@@ -55,8 +52,7 @@ Public Class Form1
                 Dim process111 As Process() = Process.GetProcessesByName("AFBSoft_start_winXP")
                 Dim process2 As Process
                 For Each process2 In process111
-                    p = process2
-                    p.Kill()
+                    process2.Kill()
                 Next process2
             Catch ex As Exception
             End Try
@@ -71,15 +67,13 @@ Public Class Form1
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.None
 
 
-        Dim p As Process
         Try
             Dim processes() As Process = Process.GetProcessesByName("afbsoft_start_winXP")
 
             Dim proc As Process
             For Each proc In processes
                 Try
-                    p = proc
-                    p.Kill()
+                    proc.Kill()
                 Catch ex4 As Exception
                 End Try
 
@@ -92,8 +86,7 @@ Public Class Form1
             Dim proc As Process
             For Each proc In processes
                 Try
-                    p = proc
-                    p.Kill()
+                    proc.Kill()
                 Catch ex4 As Exception
                 End Try
 
@@ -107,8 +100,7 @@ Public Class Form1
             Dim proc As Process
             For Each proc In processes
                 Try
-                    p = proc
-                    p.Kill()
+                    proc.Kill()
                 Catch ex4 As Exception
                 End Try
 
@@ -122,8 +114,7 @@ Public Class Form1
             Dim proc As Process
             For Each proc In processes
                 Try
-                    p = proc
-                    p.Kill()
+                    proc.Kill()
                 Catch ex4 As Exception
                 End Try
 
@@ -200,13 +191,11 @@ Public Class Form1
         End Try
 
 
-        Dim p_starter As Process
         Try
             Dim processes1() As Process = Process.GetProcessesByName("AFBSoft_start")
             Dim process1 As Process
             For Each process1 In processes1
-                p_starter = process1
-                p_starter.Kill()
+                process1.Kill()
             Next process1
         Catch ex5 As Exception
         End Try
@@ -215,8 +204,7 @@ Public Class Form1
             Dim processes1() As Process = Process.GetProcessesByName("NetAutoBackup_start")
             Dim process1 As Process
             For Each process1 In processes1
-                p_starter = process1
-                p_starter.Kill()
+                process1.Kill()
             Next process1
         Catch ex As Exception
         End Try
@@ -225,8 +213,7 @@ Public Class Form1
             Dim processes1() As Process = Process.GetProcessesByName("BlackHole_start")
             Dim process1 As Process
             For Each process1 In processes1
-                p_starter = process1
-                p_starter.Kill()
+                process1.Kill()
             Next process1
         Catch ex As Exception
         End Try
