@@ -33,25 +33,25 @@ Public Class Form1
 
             tf = False
             Try
-                Dim process1 As Process() = Process.GetProcessesByName("AFBSoft_start")
+                Dim processes As Process() = Process.GetProcessesByName("AFBSoft_start")
                 Dim process2 As Process
-                For Each process2 In process1
+                For Each process2 In processes
                     process2.Kill()
                 Next process2
             Catch ex As Exception
             End Try
             Try
-                Dim process11 As Process() = Process.GetProcessesByName("NetAutoBackup_start_winXP")
+                Dim processes As Process() = Process.GetProcessesByName("NetAutoBackup_start_winXP")
                 Dim process2 As Process
-                For Each process2 In process11
+                For Each process2 In processes
                     process2.Kill()
                 Next process2
             Catch ex As Exception
             End Try
             Try
-                Dim process111 As Process() = Process.GetProcessesByName("AFBSoft_start_winXP")
+                Dim processes As Process() = Process.GetProcessesByName("AFBSoft_start_winXP")
                 Dim process2 As Process
-                For Each process2 In process111
+                For Each process2 In processes
                     process2.Kill()
                 Next process2
             Catch ex As Exception
