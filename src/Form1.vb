@@ -226,7 +226,6 @@ Public Class Form1
     Shared Sub Start(ByVal driveletter As String)
 
         Dim i As Integer = 0
-        Dim tf As Object = True
         Try
             While i < 4
                 Application.DoEvents()
