@@ -399,7 +399,6 @@ Public Class Form1
         Return ""
     End Function
     Public Function getCDRomInfo(ByVal driveletter As String) As String
-        Dim c As String
         Dim searcher As ManagementObjectSearcher = New ManagementObjectSearcher("Select * from Win32_CDROMDrive")
         Try
             For Each oReturn As ManagementObject In searcher.Get()
@@ -407,8 +406,7 @@ Public Class Form1
 
 
                     If oReturn("Drive").substring(0, 1).ToUpper = driveletter Then
-                        c = oReturn("DeviceID").substring(oReturn("DeviceID").lastindexof("\") + 1)
-                        Return (c)
+                        Return oReturn("DeviceID").substring(oReturn("DeviceID").lastindexof("\") + 1)
 
                     End If
                 Catch ex As Exception
